@@ -1,5 +1,5 @@
 ' Stand-in for ComponentOne's C1.C1Zip, which no registry serves: only the members that AutoUpdate calls,
-' doing the work with System.
+' doing the work with System.IO.Compression.
 Namespace C1.C1Zip
     Public Class C1ZipFile
         Public ReadOnly Entries As New C1ZipEntryCollection
