@@ -131,6 +131,8 @@ Public Class Form1
         If Not SQLSvc2.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) And Not SQLSvc2.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) Then
             SQLSvc2.Stop()
         End If
+        SQLservice.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
+        SQLSvc2.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
 
 
         If ApplicationFolder IsNot Nothing Then
@@ -180,15 +182,17 @@ Public Class Form1
 
         While Not SQLservice.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             System.Threading.Thread.Sleep(100)
+            SQLservice.Refresh()
         End While
         While Not SQLSvc2.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             System.Threading.Thread.Sleep(100)
+            SQLSvc2.Refresh()
         End While
 
         Exit Sub
 
 ErrHandle:
-        If Err.Description.Contains("being used by another process") Then System.Threading.Thread.Sleep(500) : Resume Next
+        If Err.Description.Contains("being used by another process") Then System.Threading.Thread.Sleep(500) : Resume
         If Err.Description.ToUpper.Contains("RHINOFAB") Then Resume Next
         If Err.Description.ToUpper.Contains("GASKETMACHINE") Then Resume Next
         If ApplicationName IsNot Nothing Then
@@ -196,7 +200,7 @@ ErrHandle:
         End If
 
         MsgBox(Err.Description)
-        Resume
+        Resume Next
 
     End Sub
 

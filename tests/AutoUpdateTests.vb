@@ -6,7 +6,8 @@ Public Class AutoUpdateTests
     Private ReadOnly App As String = Directory.CreateDirectory(Path.Combine(Work, "app")).FullName
     Private ReadOnly Drive As String = Directory.CreateDirectory(Path.Combine(Work, "drive")).FullName
 
-    'Runs AutoUpdate until done(its output) holds or 90 seconds pass, then ends it and the stand-in.
+    'Runs AutoUpdate until done(its output) holds or 90 seconds pass, answering each message box with Return,
+    'then ends it and the stand-in.
     Private Function RunAutoUpdate(done As Func(Of String, Boolean), ParamArray info As String()) As String
         File.WriteAllLines(Path.Combine(Bin, "UpdateInfo.txt"), info)
         Dim driveStandIn = Process.Start("mono", $"""{Path.Combine(Bin, "DriveStandIn.exe")}"" http://127.0.0.1:8765/ ""{Drive}""")
@@ -20,6 +21,7 @@ Public Class AutoUpdateTests
         Dim watch = Stopwatch.StartNew()
         Do Until done(String.Join(vbLf, output)) OrElse watch.Elapsed.TotalSeconds > 90
             Threading.Thread.Sleep(200)
+            Shell("xdotool key Return")
         Loop
         For Each child In {autoUpdate, driveStandIn}
             If Not child.HasExited Then child.Kill()
@@ -91,5 +93,14 @@ Public Class AutoUpdateTests
 
         Assert.Equal({"RhinoFab.mdf", "RhinoFab_log.ldf"}, EntriesOf(Assert.Single(Directory.GetFiles(Drive))))
         Assert.Matches("Stopped MSSQL\$SQLEXPRESS\s+Stopped SQLWriter\s+Started MSSQL\$SQLEXPRESS\s+Started SQLWriter", output)
+    End Sub
+
+    <Fact>
+    Public Sub BackupGoesOnAfterItsErrorIsShown()
+        MakeDatabase("Rhino1100", Now)
+        Shell("rm C:/RhinoDB/Rhino1100_log.ldf 'C:\RhinoDB\Rhino1100_log.ldf'")
+        RunAutoUpdate(Function(text) text.Contains("Started SQLWriter"), "Backups", "PC-7")
+
+        Assert.Equal({"Rhino1100.mdf"}, EntriesOf(Assert.Single(Directory.GetFiles(Drive))))
     End Sub
 End Class
