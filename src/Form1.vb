@@ -116,7 +116,7 @@ Public Class Form1
         myProcessStart.FileName = GetAppPath() + "\TakeOwnershipOfRhinoDB.bat"
         myProcessStart.UseShellExecute = True
         myProcessStart.WindowStyle = ProcessWindowStyle.Normal
-        Dim myProcess = Process.Start(myProcessStart)
+        Process.Start(myProcessStart)
         System.Threading.Thread.Sleep(1000)
 
         InitializeGoogleApi()
