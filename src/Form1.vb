@@ -209,10 +209,10 @@ ErrHandle:
     End Sub
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        OverallProgress = Val(modFunctions.dlProgress) / 2
+        OverallProgress = modFunctions.dlProgress / 2
 
-        frmProgress1.CurIteration = Val(OverallProgress)
-        frmProgress1.ProgressBar1.Value = Val(OverallProgress)
+        frmProgress1.CurIteration = OverallProgress
+        frmProgress1.ProgressBar1.Value = OverallProgress
         frmProgress1.ProgressBar1.Refresh()
     End Sub
 End Class
