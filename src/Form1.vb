@@ -123,16 +123,16 @@ Public Class Form1
         Dim backupFolder As String
 
         Dim SQLservice = New System.ServiceProcess.ServiceController("MSSQL$SQLEXPRESS")
-        Dim SQLSvc2 = New System.ServiceProcess.ServiceController("SQLWriter")
+        Dim SQLWriter = New System.ServiceProcess.ServiceController("SQLWriter")
         'stop sql service before taking backup
         If Not SQLservice.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) And Not SQLservice.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) Then
             SQLservice.Stop()
         End If
-        If Not SQLSvc2.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) And Not SQLSvc2.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) Then
-            SQLSvc2.Stop()
+        If Not SQLWriter.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) And Not SQLWriter.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) Then
+            SQLWriter.Stop()
         End If
         SQLservice.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
-        SQLSvc2.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
+        SQLWriter.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
 
 
         If ApplicationFolder IsNot Nothing Then
@@ -178,15 +178,15 @@ Public Class Form1
         frmProgress1.lblMessageLabel.Text = "Restarting SQL Service...."
 
         SQLservice.Start()
-        SQLSvc2.Start()
+        SQLWriter.Start()
 
         While Not SQLservice.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             System.Threading.Thread.Sleep(100)
             SQLservice.Refresh()
         End While
-        While Not SQLSvc2.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
+        While Not SQLWriter.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             System.Threading.Thread.Sleep(100)
-            SQLSvc2.Refresh()
+            SQLWriter.Refresh()
         End While
 
         Exit Sub
